@@ -5,12 +5,12 @@ Imports System.Net.Mail
 
 Module MainInvio
 
-    Public SmtpServer As String = "mail.updates.example"
+    Public SmtpServer As String = My.MySettings.Default.SmtpServer
     Public Mittente As String = "Aggiornamento Software"
     Public EmailMittente As String = "clienti@mailer.example"
     Public UserName As String = "clienti@mailer.example"
     Public UserPassword As String = "YOUR_SMTP_PASSWORD"
-    Public Porta As Integer = 25
+    Public Porta As Integer = My.MySettings.Default.Porta
     Public SSL As String = "N"
     Public Destinatario As String = "Aggiornamento Software"
     Public EmailDestinatario As String = "aggiornamenti@support.example"

@@ -1,0 +1,24 @@
+#!/usr/bin/env bash
+# Installa da Debian cio' che manca, avvia i server che servono ai test, compila ed esegue tutti i test.
+set -euo pipefail
+cd "$(dirname "$0")"
+
+pacchetti=(mono-devel libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil xvfb python3-aiosmtpd sqlite3)
+mancanti=()
+for p in "${pacchetti[@]}"; do dpkg -s "$p" >/dev/null 2>&1 || mancanti+=("$p"); done
+if [ ${#mancanti[@]} -gt 0 ]; then
+  apt-get update -qq
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${mancanti[@]}" >/dev/null
+fi
+
+dotnet build BackEnd.slnx -v q -nologo
+
+dati=$(mktemp -d)
+trap 'kill $(jobs -p) 2>/dev/null; rm -rf "$dati"' EXIT
+export SMTP_PORT=2525 SMTP_MAILDIR="$dati/posta"
+/usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:$SMTP_PORT -c aiosmtpd.handlers.Mailbox "$SMTP_MAILDIR" &
+
+attendi() { for _ in $(seq 100); do (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null && return; sleep 0.2; done; echo "porta $1 chiusa" >&2; exit 1; }
+attendi $SMTP_PORT
+
+dotnet test BackEnd.slnx --no-build -nologo
