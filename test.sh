@@ -16,12 +16,16 @@ dotnet build BackEnd.slnx -v q -nologo
 dati=$(mktemp -d)
 trap 'kill $(jobs -p) 2>/dev/null; rm -rf "$dati"' EXIT
 export SMTP_PORT=2525 SMTP_MAILDIR="$dati/posta"
+export SQL_PORT=14330 SQL_DATI="$dati/cataloghi"
+mkdir "$SQL_DATI"
+dotnet run --no-build --project stubs/SqlServer -- $SQL_PORT "$SQL_DATI" &
 export DISPLAY=:99
 Xvfb $DISPLAY -screen 0 1024x768x24 -nolisten tcp >/dev/null 2>&1 &
 /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:$SMTP_PORT -c aiosmtpd.handlers.Mailbox "$SMTP_MAILDIR" &
 
 attendi() { for _ in $(seq 100); do (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null && return; sleep 0.2; done; echo "porta $1 chiusa" >&2; exit 1; }
 attendi $SMTP_PORT
+attendi $SQL_PORT
 for _ in $(seq 100); do [ -e /tmp/.X11-unix/X99 ] && break; sleep 0.2; done
 
 dotnet test BackEnd.slnx --no-build -nologo
