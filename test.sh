@@ -3,7 +3,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 
-pacchetti=(mono-devel libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil xvfb python3-aiosmtpd sqlite3)
+pacchetti=(mono-devel libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil xvfb xauth python3-aiosmtpd sqlite3)
 mancanti=()
 for p in "${pacchetti[@]}"; do dpkg -s "$p" >/dev/null 2>&1 || mancanti+=("$p"); done
 if [ ${#mancanti[@]} -gt 0 ]; then
@@ -19,13 +19,14 @@ export SMTP_PORT=2525 SMTP_MAILDIR="$dati/posta"
 export SQL_PORT=14330 SQL_DATI="$dati/cataloghi"
 mkdir "$SQL_DATI"
 dotnet run --no-build --project stubs/SqlServer -- $SQL_PORT "$SQL_DATI" &
-export DISPLAY=:99
-Xvfb $DISPLAY -screen 0 1024x768x24 -nolisten tcp >/dev/null 2>&1 &
+export BACKOFFICE_PORT=18080 BACKOFFICE_DATI="$dati/ricevuti"
+mkdir "$BACKOFFICE_DATI"
+dotnet run --no-build --project stubs/BackOffice -- $BACKOFFICE_PORT "$BACKOFFICE_DATI" &
 /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:$SMTP_PORT -c aiosmtpd.handlers.Mailbox "$SMTP_MAILDIR" &
 
 attendi() { for _ in $(seq 100); do (exec 3<>/dev/tcp/127.0.0.1/$1) 2>/dev/null && return; sleep 0.2; done; echo "porta $1 chiusa" >&2; exit 1; }
 attendi $SMTP_PORT
 attendi $SQL_PORT
-for _ in $(seq 100); do [ -e /tmp/.X11-unix/X99 ] && break; sleep 0.2; done
+attendi $BACKOFFICE_PORT
 
-dotnet test BackEnd.slnx --no-build -nologo
+xvfb-run -a -s "-screen 0 1024x768x24" dotnet test BackEnd.slnx --no-build -nologo

@@ -132,7 +132,7 @@ namespace RaccoltaOpzioniClienti
             var stringaConnessioneMaster = "";
             var stringaParametro = "";
             var Versione = "";
-            var urlWSBackOffice = "https://opzioni.example/RecuperaOpzioniClienti";
+            var urlWSBackOffice = Properties.Settings.Default.UrlWSBackOffice;
             string[] emergenza;
             string[] appiccicaConnessione;
             int j;

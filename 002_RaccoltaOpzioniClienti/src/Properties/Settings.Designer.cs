@@ -8,5 +8,10 @@ namespace RaccoltaOpzioniClienti.Properties {
         private static Settings defaultInstance = ((Settings)(global::System.Configuration.ApplicationSettingsBase.Synchronized(new Settings())));
         
         public static Settings Default => defaultInstance;
+
+        [global::System.Configuration.ApplicationScopedSettingAttribute()]
+        [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
+        [global::System.Configuration.DefaultSettingValueAttribute("https://opzioni.example/RecuperaOpzioniClienti")]
+        public string UrlWSBackOffice => ((string)(this["UrlWSBackOffice"]));
     }
 }
