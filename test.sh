@@ -5,7 +5,9 @@ cd "$(dirname "$0")"
 
 pacchetti=(mono-devel libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil xvfb xauth python3-aiosmtpd sqlite3)
 mancanti=()
-for p in "${pacchetti[@]}"; do dpkg -s "$p" >/dev/null 2>&1 || mancanti+=("$p"); done
+for p in "${pacchetti[@]}"; do
+  dpkg-query -W -f='${Status}' "$p" 2>/dev/null | grep -q "ok installed" || mancanti+=("$p")
+done
 if [ ${#mancanti[@]} -gt 0 ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${mancanti[@]}" >/dev/null
