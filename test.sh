@@ -31,4 +31,5 @@ attendi $SMTP_PORT
 attendi $SQL_PORT
 attendi $BACKOFFICE_PORT
 
-xvfb-run -a -s "-screen 0 1024x768x24" dotnet test BackEnd.slnx --no-build -nologo
+# Con -noreset Xvfb non si riavvia quando un client chiude: senza, l'apertura del display nei test falliva a volte.
+xvfb-run -a -s "-screen 0 1024x768x24 -noreset" dotnet test BackEnd.slnx --no-build -nologo

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports Xunit
-
 ' Il server SMTP (aiosmtpd) e la sua maildir vengono dal comando di test: SMTP_PORT e SMTP_MAILDIR.
 Public Class MainInvioTests
 
