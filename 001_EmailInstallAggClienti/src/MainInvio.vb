@@ -127,6 +127,7 @@ Module MainInvio
             End If
             Allegato = Nothing
         Catch ex As Exception
+            emailMsg.Dispose()
             Return False
         End Try
 
@@ -168,7 +169,11 @@ Module MainInvio
         Finally
             IndirizzoMittente = Nothing
             IndirizzoDestinatario = Nothing
+            emailMsg.Dispose()
             emailMsg = Nothing
+            If Not Mailserver Is Nothing Then
+                Mailserver.Dispose()
+            End If
             Mailserver = Nothing
         End Try
 
@@ -190,11 +195,12 @@ Module MainInvio
 
         Dim stringa As String = ""
         Dim flPresenza As Integer = 0
+        Dim flusso As StreamReader = Nothing
 
         Try
             ' Encoding.Default is the system ANSI code page, so the file must be saved in that
             ' encoding for accented text to survive.
-            Dim flusso As New StreamReader(NomeFile, Encoding.Default)
+            flusso = New StreamReader(NomeFile, Encoding.Default)
 
             stringa = flusso.ReadLine()
 
@@ -221,14 +227,14 @@ Module MainInvio
                             oggettoMsg = oggettoMsg.Substring(0, flPresenza)
                         Else
                             ' leggi le linee successive fino alla presenza del carattere di commento '#', a patto che arrivi a leggere il fine file
-                            While stringa.IndexOf("#") < 0 And Not stringa Is Nothing
+                            While stringa.IndexOf("#") < 0 And Not flusso.EndOfStream
 
                                 stringa = ""
                                 stringa = flusso.ReadLine()
                                 If stringa.IndexOf("#") < 0 Then
-                                    oggettoMsg += Convert.ToChar(13) & Convert.ToChar(10) & stringa
+                                    oggettoMsg += " " & stringa
                                 Else
-                                    oggettoMsg += Convert.ToChar(13) & Convert.ToChar(10) & stringa.Substring(0, stringa.IndexOf("#"))
+                                    oggettoMsg += " " & stringa.Substring(0, stringa.IndexOf("#"))
                                 End If
                             End While
                         End If
@@ -253,7 +259,7 @@ Module MainInvio
                             TestoMsg = TestoMsg.Substring(0, flPresenza)
                         Else
                             ' leggi le linee successive fino alla presenza del carattere di commento '#', a patto che arrivi a leggere il fine file
-                            While stringa.IndexOf("#") < 0 And Not stringa Is Nothing
+                            While stringa.IndexOf("#") < 0 And Not flusso.EndOfStream
 
                                 stringa = ""
                                 stringa = flusso.ReadLine()
@@ -285,7 +291,7 @@ Module MainInvio
                             AllegatoMsg = AllegatoMsg.Substring(0, flPresenza)
                         Else
                             ' leggi le linee successive fino alla presenza del carattere di commento '#', a patto che arrivi a leggere il fine file
-                            While stringa.IndexOf("#") < 0 And Not stringa Is Nothing
+                            While stringa.IndexOf("#") < 0 And Not flusso.EndOfStream
 
                                 stringa = ""
                                 stringa = flusso.ReadLine()
@@ -307,13 +313,12 @@ Module MainInvio
 
             End While
 
+        Catch ex As Exception
+            ' non fa nulla: eventuali errori di lettura del file vengono ignorati
+        Finally
             If Not flusso Is Nothing Then
                 flusso.Close()
             End If
-
-
-        Catch ex As Exception
-            ' non fa nulla: eventuali errori di lettura del file vengono ignorati
         End Try
 
     End Sub

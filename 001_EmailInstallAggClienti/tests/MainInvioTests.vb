@@ -40,6 +40,18 @@ Public Class MainInvioTests
     End Sub
 
     <Fact>
+    Public Sub Main_InviaLOggettoScrittoSuPiuRighe()
+        File.WriteAllText("AggEmail.txt", "OGGETTO:Aggiornamento" & vbCrLf & "2.1#" & vbCrLf & "TESTO:Gentile cliente#" & vbCrLf)
+        MainInvio.EmailDestinatario = "uno@clienti.example"
+        Dim prima = MessaggiRicevuti()
+
+        MainInvio.Main()
+
+        Dim nuovo = Assert.Single(MessaggiRicevuti().Except(prima))
+        Assert.Contains("Subject: Aggiornamento 2.1", File.ReadAllText(nuovo))
+    End Sub
+
+    <Fact>
     Public Sub LeggiFile_TieneIlTestoPrimaDelCancelletto()
         File.WriteAllText("AggEmail.txt", "OGGETTO:Primo#" & vbCrLf & "OGGETTO:Secondo#commento" & vbCrLf &
                           "TESTO:riga uno" & vbCrLf & "riga due#commento" & vbCrLf &

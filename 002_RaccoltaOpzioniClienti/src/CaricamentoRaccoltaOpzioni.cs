@@ -189,6 +189,10 @@ namespace RaccoltaOpzioniClienti
                         catch
                         {
                         }
+                        finally
+                        {
+                            conn.Dispose();
+                        }
 
                         j = j + 1;
                     }
@@ -261,6 +265,10 @@ namespace RaccoltaOpzioniClienti
                         }
                         catch (SqlException)
                         {
+                        }
+                        finally
+                        {
+                            conn.Dispose();
                         }
 
                         j = j + 1;
