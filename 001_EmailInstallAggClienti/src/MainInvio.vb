@@ -264,9 +264,9 @@ Module MainInvio
                                 stringa = ""
                                 stringa = flusso.ReadLine()
                                 If stringa.IndexOf("#") < 0 Then
-                                    TestoMsg += Convert.ToChar(13) & Convert.ToChar(10) & stringa
+                                    TestoMsg += vbCrLf & stringa
                                 Else
-                                    TestoMsg += Convert.ToChar(13) & Convert.ToChar(10) & stringa.Substring(0, stringa.IndexOf("#"))
+                                    TestoMsg += vbCrLf & stringa.Substring(0, stringa.IndexOf("#"))
                                 End If
                             End While
                         End If
