@@ -129,12 +129,12 @@ namespace RaccoltaOpzioniClienti
 
         public bool RaccogliOpzioniTabelle(string Parametro)
         {
-            var stringaConnessioneMaster = "";
+            var elencoCataloghi = "";
             var stringaParametro = "";
             var Versione = "";
             var urlWSBackOffice = Properties.Settings.Default.UrlWSBackOffice;
-            string[] emergenza;
-            string[] appiccicaConnessione;
+            string[] cataloghi;
+            string[] parametriConnessione;
             int j;
             int h;
             var ContaRi = 0;
@@ -157,24 +157,24 @@ namespace RaccoltaOpzioniClienti
 
                     Versione = daElaborareSplit[0].ToString();
                     stringaParametro = daElaborareSplit[1].ToString();
-                    stringaConnessioneMaster = daElaborareSplit[2].ToString();
+                    elencoCataloghi = daElaborareSplit[2].ToString();
 
-                    appiccicaConnessione = stringaParametro.Split(':');
-                    emergenza = stringaConnessioneMaster.Split(';');
+                    parametriConnessione = stringaParametro.Split(':');
+                    cataloghi = elencoCataloghi.Split(';');
 
                     // The progress maximum starts at 1 plus one per catalog, then adds the records
                     // expected from each database. With 2 catalogs, each holding 5 option rows and
                     // 3 OpzioniPRD columns, the maximum is 1+2+16 = 19 while the counter reaches
                     // 16. Only a successful run fills the bar.
-                    i += emergenza.Length;
+                    i += cataloghi.Length;
 
                     j = 0;
-                    while (j < emergenza.Length)
+                    while (j < cataloghi.Length)
                     {
-                        stringaParametro = ConnettiDB(appiccicaConnessione[1].ToString(),
-                            emergenza[j].ToString(),
-                            appiccicaConnessione[3].ToString(),
-                            appiccicaConnessione[4].ToString());
+                        stringaParametro = ConnettiDB(parametriConnessione[1].ToString(),
+                            cataloghi[j].ToString(),
+                            parametriConnessione[3].ToString(),
+                            parametriConnessione[4].ToString());
 
                         var conn = new SqlConnection(stringaParametro);
                         try
@@ -201,12 +201,12 @@ namespace RaccoltaOpzioniClienti
                     InizializzaProgress(progressBar1, i);
 
                     j = 0;
-                    while (j < emergenza.Length)
+                    while (j < cataloghi.Length)
                     {
-                        stringaParametro = ConnettiDB(appiccicaConnessione[1].ToString(),
-                            emergenza[j].ToString(),
-                            appiccicaConnessione[3].ToString(),
-                            appiccicaConnessione[4].ToString());
+                        stringaParametro = ConnettiDB(parametriConnessione[1].ToString(),
+                            cataloghi[j].ToString(),
+                            parametriConnessione[3].ToString(),
+                            parametriConnessione[4].ToString());
 
                         var conn = new SqlConnection(stringaParametro);
                         try
@@ -221,7 +221,7 @@ namespace RaccoltaOpzioniClienti
                                 Application.DoEvents();
 
                                 var temp = new TabellaOpzione();
-                                temp.CompilaCampi(Versione, emergenza[j].ToString(), "OpzioniGestionali",
+                                temp.CompilaCampi(Versione, cataloghi[j].ToString(), "OpzioniGestionali",
                                     rdrTabella.GetValue(0).ToString(), rdrTabella.GetValue(1).ToString());
                                 listaTabelle.Add(temp);
 
@@ -245,7 +245,7 @@ namespace RaccoltaOpzioniClienti
                                 Application.DoEvents();
 
                                 var temp = new TabellaOpzione();
-                                temp.CompilaCampi(Versione, emergenza[j].ToString(), "OpzioniPRD",
+                                temp.CompilaCampi(Versione, cataloghi[j].ToString(), "OpzioniPRD",
                                     rdrTabella.GetName(h).ToString(), rdrTabella.GetValue(h).ToString());
                                 listaTabelle.Add(temp);
 
