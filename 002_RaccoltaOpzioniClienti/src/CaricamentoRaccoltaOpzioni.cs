@@ -1,5 +1,3 @@
-#region
-
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -10,8 +8,6 @@ using System.IO;
 using System.Net;
 using System.Windows.Forms;
 using Newtonsoft.Json;
-
-#endregion
 
 namespace RaccoltaOpzioniClienti
 {
@@ -103,7 +99,7 @@ namespace RaccoltaOpzioniClienti
 
                 using (var streamReader = new StreamReader(httpRequest.GetResponse().GetResponseStream()))
                 {
-                    var result = streamReader.ReadToEnd();
+                    streamReader.ReadToEnd();
                 }
             }
             else
@@ -155,9 +151,9 @@ namespace RaccoltaOpzioniClienti
                     // which the outer catch turns into false with nothing sent.
                     var daElaborareSplit = Parametro.Split('|');
 
-                    Versione = daElaborareSplit[0].ToString();
-                    stringaParametro = daElaborareSplit[1].ToString();
-                    elencoCataloghi = daElaborareSplit[2].ToString();
+                    Versione = daElaborareSplit[0];
+                    stringaParametro = daElaborareSplit[1];
+                    elencoCataloghi = daElaborareSplit[2];
 
                     parametriConnessione = stringaParametro.Split(':');
                     cataloghi = elencoCataloghi.Split(';');
@@ -171,10 +167,10 @@ namespace RaccoltaOpzioniClienti
                     j = 0;
                     while (j < cataloghi.Length)
                     {
-                        stringaParametro = ConnettiDB(parametriConnessione[1].ToString(),
-                            cataloghi[j].ToString(),
-                            parametriConnessione[3].ToString(),
-                            parametriConnessione[4].ToString());
+                        stringaParametro = ConnettiDB(parametriConnessione[1],
+                            cataloghi[j],
+                            parametriConnessione[3],
+                            parametriConnessione[4]);
 
                         var conn = new SqlConnection(stringaParametro);
                         try
@@ -203,10 +199,10 @@ namespace RaccoltaOpzioniClienti
                     j = 0;
                     while (j < cataloghi.Length)
                     {
-                        stringaParametro = ConnettiDB(parametriConnessione[1].ToString(),
-                            cataloghi[j].ToString(),
-                            parametriConnessione[3].ToString(),
-                            parametriConnessione[4].ToString());
+                        stringaParametro = ConnettiDB(parametriConnessione[1],
+                            cataloghi[j],
+                            parametriConnessione[3],
+                            parametriConnessione[4]);
 
                         var conn = new SqlConnection(stringaParametro);
                         try
@@ -221,7 +217,7 @@ namespace RaccoltaOpzioniClienti
                                 Application.DoEvents();
 
                                 var temp = new TabellaOpzione();
-                                temp.CompilaCampi(Versione, cataloghi[j].ToString(), "OpzioniGestionali",
+                                temp.CompilaCampi(Versione, cataloghi[j], "OpzioniGestionali",
                                     rdrTabella.GetValue(0).ToString(), rdrTabella.GetValue(1).ToString());
                                 listaTabelle.Add(temp);
 
@@ -245,8 +241,8 @@ namespace RaccoltaOpzioniClienti
                                 Application.DoEvents();
 
                                 var temp = new TabellaOpzione();
-                                temp.CompilaCampi(Versione, cataloghi[j].ToString(), "OpzioniPRD",
-                                    rdrTabella.GetName(h).ToString(), rdrTabella.GetValue(h).ToString());
+                                temp.CompilaCampi(Versione, cataloghi[j], "OpzioniPRD",
+                                    rdrTabella.GetName(h), rdrTabella.GetValue(h).ToString());
                                 listaTabelle.Add(temp);
 
                                 h = h + 1;
