@@ -60,8 +60,6 @@ Module MainInvio
         Dim Mailserver As SmtpClient, Allegato As Attachment
         Dim emailMsg As MailMessage
 
-        Dim mailFormat As String = "text/html"
-
         ' Without a sender or a recipient there is nothing to build, so no message is
         ' attempted.
         If EmailDestinatario = "" Or EmailMittente = "" Then
